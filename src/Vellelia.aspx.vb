@@ -62,9 +62,9 @@ Partial Public Class Vellelia
         Dim testhash As Hashtable
         Dim nl As XmlNodeList
         Dim n As XmlNode
-        Dim sw As StreamWriter
+        Dim sw As StreamWriter = Nothing
         Dim strFilePath, strBillno As String
-        Dim fs As FileStream
+        Dim fs As FileStream = Nothing
         Dim strData As String
         Dim xml1 As System.Xml.XmlDocument
         Dim szDash As Integer
@@ -76,7 +76,7 @@ Partial Public Class Vellelia
         Dim TransRowNoTaxExmt As DataRow
         Dim oStr As Store
         ' This local connection hides the field Con, and the field is never opened here.
-        Dim Con As Common.DbConnection
+        Dim Con As Common.DbConnection = Nothing
         Dim l, m As Integer
         Try
             testhash = New Hashtable()
@@ -309,7 +309,7 @@ Partial Public Class Vellelia
                 sb.Append((node1.Attributes("Amount").Value.PadLeft(8)) & " ")
                 sb.Append(node1.Attributes("SubLocation").Value.PadRight(4))
                 sw.WriteLine(sb.ToString)
-                ' ExtraLinecnt is 0 only on the first row and negative after that, so a page break
+                ' ExtraLinecnt is 0 only on the first row and positive after that, so a page break
                 ' happens whenever Pagecounter reaches NoofLines on any later row. The check runs
                 ' after the row is written. With NoofLines 3, the breaks come after rows 4 and 7:
                 ' the first page holds one more row than the later pages.
@@ -323,7 +323,7 @@ Partial Public Class Vellelia
                     Next
                     Pagecounter = 0
                 End If
-                ExtraLinecnt -= 1
+                ExtraLinecnt += 1
                 Pagecounter += 1
 
             Next
@@ -415,7 +415,11 @@ Partial Public Class Vellelia
             ' of the same name.
             PrintResult = ex.Message
 
-
+        Finally
+            ' The file and the connection are closed whether the print ends or fails.
+            If Not sw Is Nothing Then sw.Close()
+            If Not fs Is Nothing Then fs.Close()
+            If Not Con Is Nothing Then Con.Close()
         End Try
 
 

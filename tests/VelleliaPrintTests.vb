@@ -73,9 +73,11 @@ Public Class VelleliaPrintTests
 
     <Fact>
     Public Sub FeedFallsBackToTheGlobalParameterOnlyWhenTheStoreHasNone()
-        Run("DELETE FROM Option4Store WHERE ParameterID = 61")
+        Run("DELETE FROM Option4Store WHERE ParameterID = 61; UPDATE OptionParameter SET ParameterValue = '2' WHERE ParameterKey = 'LinesBottomSkip'")
         Assert.Equal("1", Print())
         Assert.EndsWith("bill." & Environment.NewLine & Space(5).Replace(" ", vbCrLf), Bill())
+        ' LinesBottomSkip 2, then the 7 blank lines that fill the page of 10 rows.
+        Assert.Contains(" R1  " & Environment.NewLine & Space(9).Replace(" ", Environment.NewLine) & "-----", Bill())
         Run("DELETE FROM OptionParameter WHERE ParameterKey = 'ForwardFeed'")
         Assert.NotEqual("1", Print())
     End Sub
@@ -114,6 +116,10 @@ Public Class VelleliaPrintTests
     <Fact>
     Public Sub UnknownBillReturnsTheMessage()
         Assert.NotEqual("1", Print(119))
+        ' Zero lines per page fails after the file is opened; the file is closed all the same.
+        Run("UPDATE Option4Store SET StoreSpecificValue = '0' WHERE ParameterID = 3")
+        Assert.NotEqual("1", Print())
+        IO.File.Open(IO.Path.Combine(Folder, "IS118.txt"), IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None).Close()
     End Sub
 
     <Fact>
