@@ -47,9 +47,7 @@ Partial Public Class Vellelia
         ' is left unset, so a copy is printed.
         PrintObject.FilePath = Server.MapPath("")
         PrintObject.Mode = ""
-        Dim ss As String = PrintObject.CreatePrint()
-
-        Dim i As Integer = 1
+        PrintObject.CreatePrint()
     End Sub
 
     Public Function CreatePrint() As Object Implements IISPrint.CreatePrint
@@ -71,7 +69,7 @@ Partial Public Class Vellelia
         Dim sb As StringBuilder
         Dim Print_Line4Product As String
         Dim MargeLen As Integer = 100
-        Dim AddStr, strStoreCode As String
+        Dim AddStr As String
         Dim xml2 As New Xml.XmlDocument
         Dim TransRowNoTaxExmt As DataRow
         Dim oStr As Store
@@ -80,7 +78,6 @@ Partial Public Class Vellelia
         Dim l, m As Integer
         Try
             testhash = New Hashtable()
-            strStoreCode = Print_StoreCode
 
 
             Con = Helper.GetConnection()
@@ -126,9 +123,6 @@ Partial Public Class Vellelia
             SortedByProdName.Root.Add(From element In xDoc1.Root.Elements()
                                       Order By element.Attribute("ProductName").Value
                                           Select element)
-
-            xDoc1.ToString()
-            SortedByProdName.ToString()
 
             xml1 = New System.Xml.XmlDocument
             xml1.LoadXml(strData)
