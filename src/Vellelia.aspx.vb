@@ -57,7 +57,7 @@ Partial Public Class Vellelia
         Dim TransRow As DataRow()
         Dim sArrayDate() As String
         Dim ExpiryDate As String = ""
-        Dim testhash As Hashtable
+        Dim BillKey As Hashtable
         Dim nl As XmlNodeList
         Dim n As XmlNode
         Dim sw As StreamWriter = Nothing
@@ -77,7 +77,7 @@ Partial Public Class Vellelia
         Dim Con As Common.DbConnection = Nothing
         Dim l, m As Integer
         Try
-            testhash = New Hashtable()
+            BillKey = New Hashtable()
 
 
             Con = Helper.GetConnection()
@@ -102,18 +102,18 @@ Partial Public Class Vellelia
             ' store option ends the print through the catch below.
             PrintFeedLines(Con)
             NoofLines = Helper.GetOptionValue4ParamKey("LinesPerPage4TO", Print_StoreCode, Con, Nothing)
-            testhash = New Hashtable()
-            testhash.Add("BDate", Print_TransactionDate)
-            testhash.Add("BSeries", Print_TransactionSeries)
-            testhash.Add("BNumber", Print_TransactionNumber)
-            testhash.Add("SCode", Print_StoreCode)
-            strData = ISBillHelper.GetBillCopyHeader4Print(Con, testhash)
-            testhash = New Hashtable()
-            testhash.Add("BDate", Print_TransactionDate)
-            testhash.Add("BSeries", Print_TransactionSeries)
-            testhash.Add("BNumber", Print_TransactionNumber)
-            testhash.Add("SCode", Print_StoreCode)
-            strBillno = ISBillHelper.GetBillCopyDetail4Print(Con, testhash, GloPrecision, GloPrecision4Qty)
+            BillKey = New Hashtable()
+            BillKey.Add("BDate", Print_TransactionDate)
+            BillKey.Add("BSeries", Print_TransactionSeries)
+            BillKey.Add("BNumber", Print_TransactionNumber)
+            BillKey.Add("SCode", Print_StoreCode)
+            strData = ISBillHelper.GetBillCopyHeader4Print(Con, BillKey)
+            BillKey = New Hashtable()
+            BillKey.Add("BDate", Print_TransactionDate)
+            BillKey.Add("BSeries", Print_TransactionSeries)
+            BillKey.Add("BNumber", Print_TransactionNumber)
+            BillKey.Add("SCode", Print_StoreCode)
+            strBillno = ISBillHelper.GetBillCopyDetail4Print(Con, BillKey, GloPrecision, GloPrecision4Qty)
             '' Sort the XML by ProductName
 
             Dim xDoc1 As XDocument = XDocument.Parse(strBillno)
