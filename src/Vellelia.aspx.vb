@@ -291,15 +291,15 @@ Partial Public Class Vellelia
                 ' Prices are shown per sale unit: PurchasePrice 120 with SaleUnit 10 prints
                 ' "12.00". Val turns a SaleUnit of zero or non-numeric text into 0, and the Double
                 ' division gives infinity instead of throwing.
-                sb.Append(Format((Val(node1.Attributes("PurchasePrice").Value) / Val(node1.Attributes("SaleUnit").Value)), "FIXED").ToString.PadLeft(8))
+                sb.Append(Format((Val(node1.Attributes("PurchasePrice").Value) / Val(node1.Attributes("SaleUnit").Value)), "FIXED").PadLeft(8))
 
                 ' QuantityNew and Amount are not cut to width, so longer values shift the columns
                 ' to their right.
                 sb.Append((node1.Attributes("QuantityNew").Value).PadLeft(5) & " ")
                 sb.Append(Left(node1.Attributes("SaleUnit").Value.PadLeft(5), 5))
-                sb.Append(Format((Val(node1.Attributes("MRPPrice").Value) / Val(node1.Attributes("SaleUnit").Value)), "FIXED").ToString.PadLeft(7) & " ")
+                sb.Append(Format((Val(node1.Attributes("MRPPrice").Value) / Val(node1.Attributes("SaleUnit").Value)), "FIXED").PadLeft(7) & " ")
                 sb.Append(Left((node1.Attributes("PurchaseTax").Value.PadRight(9)), 9))
-                sb.Append(Format((Val(node1.Attributes("Price").Value) / Val(node1.Attributes("SaleUnit").Value)), "FIXED").ToString.PadLeft(7))
+                sb.Append(Format((Val(node1.Attributes("Price").Value) / Val(node1.Attributes("SaleUnit").Value)), "FIXED").PadLeft(7))
                 sb.Append((node1.Attributes("Amount").Value.PadLeft(8)) & " ")
                 sb.Append(node1.Attributes("SubLocation").Value.PadRight(4))
                 sw.WriteLine(sb.ToString)
@@ -367,12 +367,12 @@ Partial Public Class Vellelia
                 sb = New StringBuilder
                 sb.Append(Strings.Left(row("TaxRate").ToString, 14).PadRight(15))
                 sb.Append(row("InwardQty").ToString.PadLeft(10))
-                sb.Append(Format(Val(row("PurchaseValue")), "FIXED").ToString.PadLeft(19))
-                sb.Append(Format(Val(row("TaxAmount")), "FIXED").ToString.PadLeft(16))
-                sb.Append(Format(Val(row("CESS")), "FIXED").ToString.PadLeft(13))
+                sb.Append(Format(Val(row("PurchaseValue")), "FIXED").PadLeft(19))
+                sb.Append(Format(Val(row("TaxAmount")), "FIXED").PadLeft(16))
+                sb.Append(Format(Val(row("CESS")), "FIXED").PadLeft(13))
                 ' The printed total is PurchaseValue + TaxAmount + CESS, not the Total column. For
                 ' gross 100, tax 12 and CESS 2 it prints 112.00.
-                sb.Append(Format(Val(row("PurchaseValue")) + Val(row("TaxAmount")) + Val(row("CESS")), "FIXED").ToString.PadLeft(20))
+                sb.Append(Format(Val(row("PurchaseValue")) + Val(row("TaxAmount")) + Val(row("CESS")), "FIXED").PadLeft(20))
                 sw.WriteLine(sb.ToString)
             Next
             For szDash = 1 To MargeLen
